@@ -118,8 +118,9 @@ Class Session
         ElseIf Matches(q, "^DROP DATABASE (\w+)$") Then
             Dim listed = Databases.Select("name = '" & G(1) & "'")
             If listed.Length = 0 Then Throw New SqlError(3701, "Cannot drop the database '" & G(1) & "', because it does not exist or you do not have permission.")
-            Cache.Remove(PathOf(listed(0)("filename")))
-            File.Delete(PathOf(listed(0)("filename")))
+            Dim f = PathOf(listed(0)("filename"))
+            Cache.Remove(f)
+            File.Delete(f)
             Databases.Rows.Remove(listed(0))
             Save(MasterFile)
         ElseIf Matches(q, "^CREATE TABLE (\w+) \((.*)\)$") Then
@@ -149,13 +150,12 @@ Class Session
         ElseIf Matches(q, "^CREATE SYMMETRIC KEY (\w+) WITH ALGORITHM = DES ENCRYPTION BY PASSWORD = '(.*)'$") Then
             Dim id = Guid.NewGuid(), salt = New Byte(7) {}, material = DES.Create().Key
             RandomNumberGenerator.Create().GetBytes(salt)
-            Dim p As New Rfc2898DeriveBytes(G(2).Replace("''", "'"), salt)
-            AddObject(G(1), "symmetric_keys", id.ToString(), salt.Concat(Cipher(p.GetBytes(8), p.GetBytes(8), id.ToByteArray().Concat(material).ToArray(), True)).ToArray())
+            AddObject(G(1), "symmetric_keys", id.ToString(), salt.Concat(PasswordCipher(G(2), salt, id.ToByteArray().Concat(material).ToArray(), True)).ToArray())
         ElseIf Matches(q, "^OPEN SYMMETRIC KEY (\w+) DECRYPTION BY PASSWORD = '(.*)'$") Then
             Dim k = Key(G(1)), plain As Byte() = Nothing
-            Dim secret = CType(k("secret"), Byte()), p As New Rfc2898DeriveBytes(G(2).Replace("''", "'"), secret.Take(8).ToArray())
+            Dim secret = CType(k("secret"), Byte())
             Try
-                plain = Cipher(p.GetBytes(8), p.GetBytes(8), secret.Skip(8).ToArray(), False)
+                plain = PasswordCipher(G(2), secret.Take(8).ToArray(), secret.Skip(8).ToArray(), False)
             Catch e As CryptographicException
             End Try
             If plain Is Nothing OrElse New Guid(plain.Take(16).ToArray()).ToString() <> k("definition") Then Throw New SqlError(15313, "The key is not encrypted using the specified decryptor.")
@@ -204,9 +204,9 @@ Class Session
         Dim m = Regex.Match(p("definition"), "^(.*?)\bAS\b(.*)$", Opt), noCountBefore = NoCount
         Vars.Clear()
         For Each d In Split(m.Groups(1).Value)
-            Dim v As Object = Nothing
-            args.TryGetValue(d.Split(" "c)(0), v)
-            Vars(d.Split(" "c)(0)) = v
+            Dim parameter = d.Split(" "c)(0), v As Object = Nothing
+            args.TryGetValue(parameter, v)
+            Vars(parameter) = v
         Next
         For Each line In m.Groups(2).Value.Split(Chr(10))
             If line.Trim() = "" Then Continue For
@@ -230,12 +230,13 @@ Class Session
         Dim result As New DataTable, items = Split(list), exprs As New List(Of String)
         For Each item In items
             Dim i = Regex.Match(item, "^(.+?)(?:\s+AS\s+(\w+))?$", Opt), e = i.Groups(1).Value
+            Dim column = If(source.Columns.Contains(e), source.Columns(e), Nothing)
             Dim sqlType = Regex.Match(e, "^convert\s*\(\s*(\w+(?:\(\d+\))?)", Opt).Groups(1).Value.ToLower()
-            If source.Columns.Contains(e) Then sqlType = source.Columns(e).Caption
+            If column IsNot Nothing Then sqlType = column.Caption
             If sqlType = "" Then sqlType = "varbinary(8000)"
             Dim c = result.Columns.Add(If(i.Groups(2).Success, i.Groups(2).Value, e), ClrType(sqlType))
             c.Caption = sqlType
-            c.AllowDBNull = Not source.Columns.Contains(e) OrElse source.Columns(e).AllowDBNull
+            c.AllowDBNull = column Is Nothing OrElse column.AllowDBNull
             exprs.Add(e)
         Next
         For Each r As DataRow In source.Rows
@@ -283,6 +284,12 @@ Class Session
             Dim t = If(encrypt, d.CreateEncryptor(key, iv), d.CreateDecryptor(key, iv))
             Return t.TransformFinalBlock(data, 0, data.Length)
         End Using
+    End Function
+
+    ' DES with key and IV derived from a key's password (a string literal's text) and salt.
+    Shared Function PasswordCipher(password As String, salt As Byte(), data As Byte(), encrypt As Boolean) As Byte()
+        Dim p As New Rfc2898DeriveBytes(password.Replace("''", "'"), salt)
+        Return Cipher(p.GetBytes(8), p.GetBytes(8), data, encrypt)
     End Function
 
     Shared Function Bytes(v As Object) As Byte()
