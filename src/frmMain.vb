@@ -53,6 +53,7 @@ Public Class frmMain
             Me.Cursor = Cursors.Default
             MessageBox.Show(ex.ErrorCode & " - " & ex.Message & Environment.NewLine & Environment.NewLine & _
                             "strSQL = '" & strSql & "'")
+            cnSql.Close()
             Exit Sub
         End Try
 
@@ -84,7 +85,7 @@ Public Class frmMain
             strSql = "IF EXISTS (SELECT name FROM sys.symmetric_keys WHERE name = 'sk_userPassword') DROP USER sk_userPassword"
             cmd = New SqlClient.SqlCommand(strSql, cnSql)
             cmd.ExecuteNonQuery()
-            strSql = "CREATE SYMMETRIC KEY sk_userPassword WITH ALGORITHM = DES ENCRYPTION BY PASSWORD = '" & strUserPasswordKey & "'"
+            strSql = "CREATE SYMMETRIC KEY sk_userPassword WITH ALGORITHM = AES_256 ENCRYPTION BY PASSWORD = '" & strUserPasswordKey & "'"
             cmd = New SqlClient.SqlCommand(strSql, cnSql)
             cmd.ExecuteNonQuery()
 
@@ -104,6 +105,7 @@ Public Class frmMain
             Me.Cursor = Cursors.Default
             MessageBox.Show(ex.ErrorCode & " - " & ex.Message & Environment.NewLine & Environment.NewLine & _
                             "strSQL = '" & strSql & "'")
+            cnSql.Close()
             Exit Sub
         End Try
 
@@ -130,6 +132,7 @@ Public Class frmMain
             Me.Cursor = Cursors.Default
             MessageBox.Show(ex.ErrorCode & " - " & ex.Message & Environment.NewLine & Environment.NewLine & _
                             "strSQL = '" & strSql & "'")
+            cnSql.Close()
             Exit Sub
         End Try
 
@@ -144,7 +147,7 @@ Public Class frmMain
 
     Private Sub cmdInsertViaSQL_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdInsertViaSQL.Click
         Try
-            openConnection()
+            If Not openConnection() Then Exit Sub
 
             ' EncryptByKey returns NULL unless sk_userPassword is open on this connection, so the
             ' key must be opened before the inserts. A NULL would be stored silently because
@@ -178,10 +181,11 @@ Public Class frmMain
             Me.Cursor = Cursors.Default
             MessageBox.Show(ex.ErrorCode & " - " & ex.Message & Environment.NewLine & Environment.NewLine & _
                             "strSQL = '" & strSql & "'")
+            cnSql.Close()
         End Try
     End Sub
 
-    Private Sub openConnection()
+    Private Function openConnection() As Boolean
         Try
             strConnection = "Data Source=.\SQLEXPRESS;" & _
                                 "AttachDbFilename='" & strDataBaseFileName & "';" & _
@@ -189,30 +193,37 @@ Public Class frmMain
 
             cnSql = New SqlClient.SqlConnection(strConnection)
             cnSql.Open()
+            Return True
 
         Catch ex As SqlClient.SqlException
             Me.Cursor = Cursors.Default
             MessageBox.Show(ex.ErrorCode & " - " & ex.Message)
         End Try
-
-    End Sub
+        Return False
+    End Function
 
     Private Sub cmdDisplayUserDataWithKey_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdDisplayUserDataWithKey.Click
-        openConnection()
+        If Not openConnection() Then Exit Sub
 
-        ' An open key belongs to the session, so opening it, selecting and closing it must all use
-        ' this one cnSql.
-        strSql = "OPEN SYMMETRIC KEY sk_userPassword DECRYPTION BY PASSWORD = '" & strUserPasswordKey & "'"
-        cmd = New SqlClient.SqlCommand(strSql, cnSql)
-        cmd.ExecuteNonQuery()
+        Try
+            ' An open key belongs to the session, so opening it, selecting and closing it must all use
+            ' this one cnSql.
+            strSql = "OPEN SYMMETRIC KEY sk_userPassword DECRYPTION BY PASSWORD = '" & strUserPasswordKey & "'"
+            cmd = New SqlClient.SqlCommand(strSql, cnSql)
+            cmd.ExecuteNonQuery()
 
-        ' A SqlException is handled inside displayResultsInGrid, so the key close below still
-        ' runs.
-        displayResultsInGrid("SELECT * FROM v_usersIdPassword")
+            ' A SqlException is handled inside displayResultsInGrid, so the key close below still
+            ' runs.
+            displayResultsInGrid("SELECT * FROM v_usersIdPassword")
 
-        strSql = "CLOSE SYMMETRIC KEY sk_userPassword"
-        cmd = New SqlClient.SqlCommand(strSql, cnSql)
-        cmd.ExecuteNonQuery()
+            strSql = "CLOSE SYMMETRIC KEY sk_userPassword"
+            cmd = New SqlClient.SqlCommand(strSql, cnSql)
+            cmd.ExecuteNonQuery()
+        Catch ex As SqlClient.SqlException
+            Me.Cursor = Cursors.Default
+            MessageBox.Show(ex.ErrorCode & " - " & ex.Message & Environment.NewLine & Environment.NewLine & _
+                            "strSQL = '" & strSql & "'")
+        End Try
 
         cnSql.Close()
     End Sub
@@ -225,7 +236,7 @@ Public Class frmMain
         Dim trn As SqlClient.SqlTransaction
 
         Try
-            openConnection()
+            If Not openConnection() Then Exit Sub
 
             ' sp_addUsersRecord calls EncryptByKey but never opens the key itself. The caller has
             ' to open it on the same connection before executing.
@@ -292,6 +303,7 @@ Public Class frmMain
             Me.Cursor = Cursors.Default
             MessageBox.Show(ex.ErrorCode & " - " & ex.Message & Environment.NewLine & Environment.NewLine & _
                             "strSQL = '" & strSql & "'")
+            cnSql.Close()
 
         End Try
     End Sub
@@ -301,7 +313,7 @@ Public Class frmMain
     ''' userName still show.
     ''' </summary>
     Private Sub cmdDisplayUserDataWithOutKey_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdDisplayUserDataWithOutKey.Click
-        openConnection()
+        If Not openConnection() Then Exit Sub
         displayResultsInGrid("SELECT * FROM v_usersIdPassword")
         cnSql.Close()
     End Sub

@@ -28,10 +28,9 @@ Public Class FrmMainTests
         closer.Start()
         Try
             CType(form.Controls(button), Button).PerformClick()
-        Catch e As InvalidOperationException
-            ' frmMain goes on after openConnection has shown the error, with its connection closed
+        Finally
+            closer.Stop()
         End Try
-        closer.Stop()
         Return shown
     End Function
 
@@ -101,14 +100,30 @@ Public Class FrmMainTests
         Assert.Equal(Users, Grid())
     End Sub
 
-    <Fact>
-    Sub ButtonsBeforeTheDatabaseExistsShowTheServersError()
+    ' Runs a statement on master, beside the form.
+    Shared Sub OnMaster(sql As String)
         Using master As New SqlClient.SqlConnection("Data Source=.\SQLEXPRESS;Integrated Security=True;User Instance=True")
             master.Open()
-            Call New SqlClient.SqlCommand("IF EXISTS (SELECT name FROM master..sysdatabases WHERE name = 'symmetricKeyTest') DROP DATABASE symmetricKeyTest", master).ExecuteNonQuery()
+            Call New SqlClient.SqlCommand(sql, master).ExecuteNonQuery()
         End Using
+    End Sub
+
+    Const DropDatabase = "IF EXISTS (SELECT name FROM master..sysdatabases WHERE name = 'symmetricKeyTest') DROP DATABASE symmetricKeyTest"
+
+    <Fact>
+    Sub ButtonsBeforeTheDatabaseExistsShowTheServersError()
+        OnMaster(DropDatabase)
         For Each button In {"cmdInsertViaSQL", "cmdInsertViaStoredProcedure", "cmdDisplayUserDataWithKey", "cmdDisplayUserDataWithOutKey"}
-            Assert.StartsWith("-2146232060 - An attempt to attach an auto-named database for file c:\Code Files\symmetricKey\symmetricKeyTest.mdf failed.", Click(button).First())
+            Assert.StartsWith("-2146232060 - An attempt to attach an auto-named database for file c:\Code Files\symmetricKey\symmetricKeyTest.mdf failed.", Click(button).Single())
         Next
+    End Sub
+
+    <Fact>
+    Sub DisplayWithKeyWithoutTheKeyShowsTheServersErrorAndClosesTheConnection()
+        OnMaster(DropDatabase)
+        OnMaster("CREATE DATABASE symmetricKeyTest ON (NAME = symmetricKeyTest, FILENAME = 'c:\Code Files\symmetricKey\symmetricKeyTest.mdf')")
+        Assert.StartsWith("-2146232060 - Cannot find the symmetric key 'sk_userPassword'", Click("cmdDisplayUserDataWithKey").Single())
+        Dim cnSql = GetType(symmetricKey.frmMain).GetField("cnSql", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.Equal(ConnectionState.Closed, CType(cnSql.GetValue(form), SqlClient.SqlConnection).State)
     End Sub
 End Class

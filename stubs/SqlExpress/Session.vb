@@ -1,6 +1,6 @@
 ' Part of the SQL Server Express stand-in (see Server.vb): one connection's session. It runs the T-SQL statements
 ' that frmMain sends, read by pattern. A database is a DataSet kept as one file at its FILENAME under the data
-' folder; master's file holds the list of databases. A symmetric key is a DES key kept encrypted by its password.
+' folder; master's file holds the list of databases. A symmetric key is a DES or AES_256 key kept encrypted by its password.
 Class Session
     Shared ReadOnly Data As String = Environment.GetEnvironmentVariable("SQLEXPRESS_DATA")
     Shared ReadOnly Cache As New Dictionary(Of String, DataSet)
@@ -147,10 +147,10 @@ Class Session
             If o Is Nothing Then Throw New SqlError(3701, "Cannot drop the " & G(1).ToLower() & " '" & G(2) & "', because it does not exist or you do not have permission.")
             o.Table.Rows.Remove(o)
             Save()
-        ElseIf Matches(q, "^CREATE SYMMETRIC KEY (\w+) WITH ALGORITHM = DES ENCRYPTION BY PASSWORD = '(.*)'$") Then
-            Dim id = Guid.NewGuid(), salt = New Byte(7) {}, material = DES.Create().Key
+        ElseIf Matches(q, "^CREATE SYMMETRIC KEY (\w+) WITH ALGORITHM = (DES|AES_256) ENCRYPTION BY PASSWORD = '(.*)'$") Then
+            Dim id = Guid.NewGuid(), salt = New Byte(7) {}, material = If(G(2).ToUpper() = "DES", DES.Create().Key, Aes.Create().Key)
             RandomNumberGenerator.Create().GetBytes(salt)
-            AddObject(G(1), "symmetric_keys", id.ToString(), salt.Concat(PasswordCipher(G(2), salt, id.ToByteArray().Concat(material).ToArray(), True)).ToArray())
+            AddObject(G(1), "symmetric_keys", id.ToString(), salt.Concat(PasswordCipher(G(3), salt, id.ToByteArray().Concat(material).ToArray(), True)).ToArray())
         ElseIf Matches(q, "^OPEN SYMMETRIC KEY (\w+) DECRYPTION BY PASSWORD = '(.*)'$") Then
             Dim k = Key(G(1)), plain As Byte() = Nothing
             Dim secret = CType(k("secret"), Byte())
@@ -262,14 +262,15 @@ Class Session
                 Dim found = Find("symmetric_keys", Eval(a(0), row))
                 Return If(found Is Nothing, Nothing, found("definition"))
             Case "encryptbykey"
-                Dim id = Eval(a(0), row), v = Eval(a(1), row), iv = New Byte(7) {}
+                Dim id = Eval(a(0), row), v = Eval(a(1), row)
                 If id Is Nothing OrElse v Is Nothing OrElse Not Keys.TryGetValue(id, k) Then Return Nothing
+                Dim iv = New Byte(BlockSize(k) - 1) {}
                 RandomNumberGenerator.Create().GetBytes(iv)
                 Return New Guid(CStr(id)).ToByteArray().Concat(iv).Concat(Cipher(k, iv, Bytes(v), True)).ToArray()
             Case "decryptbykey"
                 Dim v = CType(Eval(a(0), row), Byte())
                 If v Is Nothing OrElse Not Keys.TryGetValue(New Guid(v.Take(16).ToArray()).ToString(), k) Then Return Nothing
-                Return Cipher(k, v.Skip(16).Take(8).ToArray(), v.Skip(24).ToArray(), False)
+                Return Cipher(k, v.Skip(16).Take(BlockSize(k)).ToArray(), v.Skip(16 + BlockSize(k)).ToArray(), False)
             Case "convert"
                 Dim v = Eval(a(1), row), n = Regex.Match(a(0), "\d+").Value
                 If v Is Nothing OrElse Not a(0).ToLower().StartsWith("varchar") Then Return v
@@ -279,8 +280,13 @@ Class Session
         Throw New SqlError(195, "'" & f.Groups(1).Value & "' is not a recognized built-in function name.")
     End Function
 
+    ' A DES key has 8 bytes and blocks of 8; an AES_256 key 32 and blocks of 16.
+    Shared Function BlockSize(key As Byte()) As Integer
+        Return If(key.Length = 8, 8, 16)
+    End Function
+
     Shared Function Cipher(key As Byte(), iv As Byte(), data As Byte(), encrypt As Boolean) As Byte()
-        Using d = DES.Create()
+        Using d = If(key.Length = 8, DES.Create(), CType(Aes.Create(), SymmetricAlgorithm))
             Dim t = If(encrypt, d.CreateEncryptor(key, iv), d.CreateDecryptor(key, iv))
             Return t.TransformFinalBlock(data, 0, data.Length)
         End Using
