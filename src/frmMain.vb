@@ -4,7 +4,7 @@ Public Class frmMain
     Private strConnection As String = String.Empty
     Private strDataBaseFileName As String = "c:\Code Files\symmetricKey\symmetricKeyTest.mdf"
     Private strSql As String = String.Empty
-    Private strUserPasswordKey = "YOUR_SYMMETRIC_KEY_PASSWORD"
+    Private strUserPasswordKey As String = "YOUR_SYMMETRIC_KEY_PASSWORD"
 
     ''' <summary>
     ''' This needs cnSql already open. On a SqlException it shows the error and returns, leaving the
@@ -12,8 +12,8 @@ Public Class frmMain
     ''' </summary>
     Public Sub displayResultsInGrid(ByVal sqlStatement As String)
         Dim cmd As SqlClient.SqlCommand
-        Dim dt As Object
-        Dim sda As Object
+        Dim dt As DataTable
+        Dim sda As SqlClient.SqlDataAdapter
 
         Try
             cmd = New SqlClient.SqlCommand(sqlStatement, cnSql)
